@@ -111,16 +111,19 @@ Public Class XmlConfig
         End If
 
         Dim xmlWriter As New XmlTextWriter(XmlFilePath, Nothing)
-        xmlWriter.Formatting = Formatting.Indented
-        xmlWriter.WriteStartDocument()
-        xmlWriter.WriteStartElement("env")
-        While xmlDict.MoveNext()
-            xmlWriter.WriteElementString(xmlDict.Key.ToString(), xmlDict.Value.ToString())
-        End While
-        xmlWriter.WriteEndElement()
-        xmlWriter.WriteEndDocument()
-        xmlWriter.Flush()
-        xmlWriter.Close()
+        Try
+            xmlWriter.Formatting = Formatting.Indented
+            xmlWriter.WriteStartDocument()
+            xmlWriter.WriteStartElement("env")
+            While xmlDict.MoveNext()
+                xmlWriter.WriteElementString(xmlDict.Key.ToString(), xmlDict.Value.ToString())
+            End While
+            xmlWriter.WriteEndElement()
+            xmlWriter.WriteEndDocument()
+            xmlWriter.Flush()
+        Finally
+            xmlWriter.Close()
+        End Try
         If ht2 IsNot Nothing Then
             ' Cleared first because Add throws on keys already cached; afterwards the cache
             ' matches the written file.
