@@ -32,6 +32,7 @@ Public Class XmlConfig
             ' Expects the root element to be env; only a missing file is caught, so other load
             ' errors reach the caller.
             For Each xnode In xlist(0).ChildNodes
+                If xnode.NodeType <> XmlNodeType.Element Then Continue For
                 strElement = xnode.Name
                 If xnode.ChildNodes.Count > 0 Then
                     strValue = xnode.ChildNodes(0).Value

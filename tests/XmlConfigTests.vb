@@ -25,7 +25,8 @@ Public Class XmlConfigTests
     <Fact>
     Public Sub GetDataReadsHandWrittenFile()
         File.WriteAllText(FilePath, "<?xml version=""1.0""?>" & vbLf &
-                          "<env>" & vbLf & "  <colour>blue</colour>" & vbLf & "  <empty />" & vbLf & "</env>")
+                          "<env>" & vbLf & "  <!-- colours -->" & vbLf & "  <colour>blue</colour>" & vbLf &
+                          "  <!-- others -->" & vbLf & "  <empty />" & vbLf & "</env>")
 
         Dim config As New XmlConfig(FilePath)
 
