@@ -82,14 +82,14 @@ Public Class XmlConfig
     End Function
 
     Public Function SetData(ByVal strKey As String, ByVal sValue As String) As Boolean
-        Dim strReturn As String = ""
+        Dim strCachedValue As String = ""
         Try
             ' The file is written only for a new key or a changed value.
-            If mDict.TryGetValue(strKey, strReturn) = False Then
+            If mDict.TryGetValue(strKey, strCachedValue) = False Then
                 mDict.Add(strKey, sValue)
                 SaveConfigOneItem(strKey, sValue)
             Else
-                If strReturn <> sValue Then
+                If strCachedValue <> sValue Then
                     mDict(strKey) = sValue
                     SaveConfigOneItem(strKey, sValue)
                 End If
@@ -104,11 +104,11 @@ Public Class XmlConfig
     End Function
 
     Public Sub SaveConfigFile(Optional ByVal ht2 As Dictionary(Of String, String) = Nothing)
-        Dim xmlDict As IDictionaryEnumerator
+        Dim dictEnumerator As IDictionaryEnumerator
         If ht2 Is Nothing Then
-            xmlDict = mDict.GetEnumerator()
+            dictEnumerator = mDict.GetEnumerator()
         Else
-            xmlDict = ht2.GetEnumerator()
+            dictEnumerator = ht2.GetEnumerator()
         End If
 
         Dim xmlWriter As New XmlTextWriter(XmlFilePath, Nothing)
@@ -116,8 +116,8 @@ Public Class XmlConfig
             xmlWriter.Formatting = Formatting.Indented
             xmlWriter.WriteStartDocument()
             xmlWriter.WriteStartElement("env")
-            While xmlDict.MoveNext()
-                xmlWriter.WriteElementString(xmlDict.Key.ToString(), xmlDict.Value.ToString())
+            While dictEnumerator.MoveNext()
+                xmlWriter.WriteElementString(dictEnumerator.Key.ToString(), dictEnumerator.Value.ToString())
             End While
             xmlWriter.WriteEndElement()
             xmlWriter.WriteEndDocument()
